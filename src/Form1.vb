@@ -75,8 +75,8 @@ Public Class Form1
         loopstep = offset_FAT16_1
 
         For a = a To loopto Step loopstep
-            ' The For bound is inclusive, so this also drops a start at exactly size - 8.
-            If a >= CFW.size - 8 Then Exit For
+            ' Stops where the 8 bytes compared at a + 3 would run past the image's last byte.
+            If a >= CFW.size - 10 Then Exit For
             ' Only 16-byte-aligned offsets are checked, comparing the 8 bytes at offset 3 as
             ' dash-separated uppercase hex text.
             trying = BitConverter.ToString(CFW.buffer, a + 3, 8)
