@@ -21,6 +21,7 @@ Public Class Form1
                 .offset = offset
                 .blocks_count = blocks_count
                 .platform = platform
+                .base_offset = base_offset
                 .size = size
                 .buffer = buffer
                 .color = color
@@ -61,7 +62,7 @@ Public Class Form1
         Dim offset_FAT16_1 As Integer = &H10
         Dim loopto As Decimal
         Dim loopstep As Decimal
-        Dim stream_ As IO.FileStream
+        Dim stream_ As IO.FileStream = Nothing
         If Not IO.Directory.Exists(Application.StartupPath & "\result") Then
             IO.Directory.CreateDirectory(Application.StartupPath & "\result")
         End If
@@ -91,6 +92,8 @@ Public Class Form1
                     stream_.Write(CFW.buffer, a, CFW.size - a)
                     stream_.Close()
                 Catch ex As Exception
+                    ' Releases the file that a failed write left open.
+                    If stream_ IsNot Nothing Then stream_.Close()
                     MessageBox.Show(ex.ToString)
                 End Try
                 ' Keeps the hidden form's message loop serviced between writes.
@@ -112,7 +115,12 @@ Public Class Form1
             Application.Exit()
             Exit Sub
         End If
-        extract(Command)
+        Try
+            extract(Command)
+        Catch ex As Exception
+            ' A path that can't be read, such as a missing file or several paths given, is shown here.
+            MessageBox.Show(ex.ToString)
+        End Try
         Application.Exit()
     End Sub
 End Class
