@@ -60,8 +60,6 @@ Public Class Form1
 
         Dim trying As String
         Dim offset_FAT16_1 As Integer = &H10
-        Dim loopto As Decimal
-        Dim loopstep As Decimal
         Dim stream_ As IO.FileStream = Nothing
         If Not IO.Directory.Exists(Application.StartupPath & "\result") Then
             IO.Directory.CreateDirectory(Application.StartupPath & "\result")
@@ -70,12 +68,8 @@ Public Class Form1
 
         Dim m As Integer = -1
         Dim a As Decimal
-        a = 0
 
-        loopto = CFW.size - 8
-        loopstep = offset_FAT16_1
-
-        For a = a To loopto Step loopstep
+        For a = 0 To CFW.size - 8 Step offset_FAT16_1
             ' Stops where the 8 bytes compared at a + 3 would run past the image's last byte.
             If a >= CFW.size - 10 Then Exit For
             ' Only 16-byte-aligned offsets are checked, comparing the 8 bytes at offset 3 as
